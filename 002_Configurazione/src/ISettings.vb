@@ -1,0 +1,10 @@
+''' <summary>
+''' Settings storage contract, exchanging values as string key/value pairs.
+''' </summary>
+Public Interface ISettings
+    Function GetDictionary() As Dictionary(Of String, String)
+    Sub StampDictionary(dic As Dictionary(Of String, String))
+    Sub StampDictionary()
+    Sub Save()
+    Sub Read()
+End Interface
