@@ -16,6 +16,7 @@ Public Class MySettigns
     Private iniFile As String
     Private serverIp As String
     Private config As Boolean
+    Private diff As Boolean
     Private settingDictionary As Dictionary(Of String, String)
 
     Public Sub New(file As String)
@@ -40,6 +41,15 @@ Public Class MySettigns
         End Get
         Set(value As Boolean)
             config = value
+        End Set
+    End Property
+
+    Public Property DiffUpdate As Boolean
+        Get
+            Return diff
+        End Get
+        Set(value As Boolean)
+            diff = value
         End Set
     End Property
 

@@ -120,7 +120,7 @@ Public Class GammaUpdaterService
             MySett.CrystalPathClient = ""
             MySett.CrystalPathServer = ""
             MySett.UpdtaterUpdatePath = ""
-            MySett.TeamSysFileIniPath = "\FRAMEWORK\EXE\teamsys.ini"
+            MySett.LandaTiaFileIniPath = "\FRAMEWORK\EXE\teamsys.ini"
             MySett.IsConfigured = False
             MySett.DiffUpdate = False
             Try
