@@ -446,7 +446,7 @@ Public Class ConfigHelper
         End If
 
         Using writer As StreamWriter = New StreamWriter(modulefile, True)
-            writer.WriteLine(values)
+            writer.WriteLine(String.Join(";", values))
         End Using
     End Sub
 
