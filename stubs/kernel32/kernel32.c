@@ -145,29 +145,15 @@ int GetPrivateProfileString(const char *section, const char *key, const char *de
     return chars;
 }
 
-static char *from_utf16(const uint16_t *w)
-{
-    if (!w) return NULL;
-    size_t n = 0;
-    while (w[n]) n++;
-    char *out = malloc(n * 3 + 1), *o = out;
-    for (size_t i = 0; i < n; i++) {
-        unsigned c = w[i];
-        if (c < 0x80) *o++ = c;
-        else if (c < 0x800) { *o++ = 0xC0 | c >> 6; *o++ = 0x80 | (c & 0x3F); }
-        else { *o++ = 0xE0 | c >> 12; *o++ = 0x80 | (c >> 6 & 0x3F); *o++ = 0x80 | (c & 0x3F); }
-    }
-    *o = 0;
-    return out;
-}
-
-/* Declare Unicode: UTF-16 strings, a 64-bit result. */
-int64_t GetPrivateProfileStringW(const uint16_t *section, const uint16_t *key, const uint16_t *def,
-                                 uint16_t *buffer, int size, const uint16_t *file)
+/*
+ * Declare Unicode, a 64-bit result. Mono hands the ByVal Strings over as UTF-8 (Visual Basic passes
+ * them as VBByRefStr) and the StringBuilder as a UTF-16 buffer.
+ */
+int64_t GetPrivateProfileStringW(const char *section, const char *key, const char *def,
+                                 uint16_t *buffer, int size, const char *file)
 {
     if (size <= 0) return 0;
-    char *s = from_utf16(section), *k = from_utf16(key), *d = from_utf16(def), *f = from_utf16(file);
-    char *value = ini_get(s, k, d, f);
+    char *value = ini_get(section, key, def, file);
     int n = 0;
     for (const unsigned char *c = (const unsigned char *)value; *c && n < size - 1; n++) {
         unsigned u = *c++;
@@ -176,7 +162,7 @@ int64_t GetPrivateProfileStringW(const uint16_t *section, const uint16_t *key, c
         buffer[n] = u;
     }
     buffer[n] = 0;
-    free(s); free(k); free(d); free(f); free(value);
+    free(value);
     return n;
 }
 
