@@ -312,7 +312,7 @@ Public Class Updater
         Dim client As New IO.DirectoryInfo(clientPath)
         Dim server As New IO.DirectoryInfo(serverPath)
         Dim servercristal As New IO.DirectoryInfo(crystalServPath)
-        Dim SystemFolderPath As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.System)
+        Dim SystemFolderPath As String = Environment.ExpandEnvironmentVariables("%SystemRoot%\System32")
         Dim SystemFolder As New IO.DirectoryInfo(SystemFolderPath)
         Dim i As Integer = 1
         For Each cModule As Generic.KeyValuePair(Of String, String) In moduleList

@@ -39,7 +39,7 @@ Public Class GammaUpdaterService
     Private cliConn As New ManualResetEvent(False)
     Private updateJob As New ManualResetEvent(False)
     'varibili di configurazione
-    Dim basepath As String
+    Dim basepath As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
     Dim strLogFilePath As String
     Dim strLogFile As String
     Dim serverPath As String
@@ -69,7 +69,7 @@ Public Class GammaUpdaterService
             End If
         Catch ex As Exception
 
-            ConfigHelper.writeErrorLog("Servizio GammaUpdaterService Non avviato correttamante, " & vbNewLine & "possibili cause :", ex.Message, AppDomain.CurrentDomain.BaseDirectory & "ErrorSocketLog.txt")
+            ConfigHelper.writeErrorLog("Servizio GammaUpdaterService Non avviato correttamante, " & vbNewLine & "possibili cause :", ex.Message, basepath & "ErrorSocketLog.txt")
         End Try
 
     End Sub
@@ -108,7 +108,6 @@ Public Class GammaUpdaterService
             LocalAppData = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         Catch ex As Exception
         End Try
-        basepath = AppDomain.CurrentDomain.BaseDirectory
 
         If MySett Is Nothing Then MySett = New MySettigns(basepath & "GammaUpdaterService.exe.config")
         If Not File.Exists(basepath & "GammaUpdaterService.exe.config") Then
@@ -127,7 +126,7 @@ Public Class GammaUpdaterService
                 MySett.WriteConfig()
             Catch ex As Exception
 
-                ConfigHelper.writeErrorLog("Scrittura file di configurazione non riuscita: ", ex.Message, AppDomain.CurrentDomain.BaseDirectory & "ConfigLogError.txt")
+                ConfigHelper.writeErrorLog("Scrittura file di configurazione non riuscita: ", ex.Message, basepath & "ConfigLogError.txt")
                 err = True
                 Exit Sub
             End Try
@@ -138,7 +137,7 @@ Public Class GammaUpdaterService
                 readSettings = True
             Catch ex As Exception
 
-                ConfigHelper.writeErrorLog("Lettura file di configurazione non riuscita: ", ex.Message, AppDomain.CurrentDomain.BaseDirectory & "ConfigLogError.txt")
+                ConfigHelper.writeErrorLog("Lettura file di configurazione non riuscita: ", ex.Message, basepath & "ConfigLogError.txt")
                 err = True
                 Exit Sub
             End Try
@@ -167,7 +166,7 @@ Public Class GammaUpdaterService
             localAddr = IPAddress.Parse(MySett.IpClient)
 
         Catch ex As Exception
-            ConfigHelper.writeErrorLog("Inizializazzione servizio non riuscita controllare la presenza del file di configurazione" & vbNewLine & "possibili cause:", ex.Message, AppDomain.CurrentDomain.BaseDirectory & "ConfigLogError.txt")
+            ConfigHelper.writeErrorLog("Inizializazzione servizio non riuscita controllare la presenza del file di configurazione" & vbNewLine & "possibili cause:", ex.Message, basepath & "ConfigLogError.txt")
         End Try
 
     End Sub
@@ -175,7 +174,7 @@ Public Class GammaUpdaterService
     Private Sub writeAllCustomProperties()
         Dim startName As String = ""
         If strLogFile Is Nothing Then
-            ConfigHelper.writeErrorLog("Log file mancante", Nothing, AppDomain.CurrentDomain.BaseDirectory & "ConfigLogError.txt")
+            ConfigHelper.writeErrorLog("Log file mancante", Nothing, basepath & "ConfigLogError.txt")
 
         Else
             Dim az As ProjectInstaller = New ProjectInstaller()
@@ -328,7 +327,7 @@ Public Class GammaUpdaterService
 
                 Catch ex As Exception
                     WriteStream(client.GetStream(), "Errore: " & ex.Message)
-                    ConfigHelper.writeErrorLog("Problemi nell' aggiornamento di GammaUpdater: ", ex.Message, AppDomain.CurrentDomain.BaseDirectory & "AutoUpLogError.txt")
+                    ConfigHelper.writeErrorLog("Problemi nell' aggiornamento di GammaUpdater: ", ex.Message, basepath & "AutoUpLogError.txt")
                 End Try
             End If
         End If
