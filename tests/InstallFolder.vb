@@ -16,7 +16,7 @@ Friend Class InstallFolder
     Public ReadOnly Port As Integer
     Private ReadOnly lockFile As String = Root & "/service.lock"
 
-    Public Sub New(Optional configure As Boolean = True)
+    Public Sub New(Optional configure As Boolean = True, Optional fixedPort As Integer = 0)
         Directory.CreateDirectory(Install)
         Dim bin As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../bin"))
         For Each f As String In Directory.GetFiles(bin)
@@ -24,7 +24,7 @@ Friend Class InstallFolder
         Next
         Dim probe As New TcpListener(Net.IPAddress.Loopback, 0)
         probe.Start()
-        Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        Port = If(fixedPort = 0, CType(probe.LocalEndpoint, Net.IPEndPoint).Port, fixedPort)
         probe.Stop()
         For Each folder As String In {Updates, Logs, Root & "/crystal\Server\", Root & "/crystal\Client\", Server & "FRAMEWORK\EXE\", Server & "CONTAB\EXE\", Server & "CONTAB\RPT\SUB\", Server & "MAGAZ\"}
             Directory.CreateDirectory(folder)
