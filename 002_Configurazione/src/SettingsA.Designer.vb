@@ -105,7 +105,7 @@ Partial Class SettingsA
         'Label5
         '
         Me.Label5.AutoSize = True
-        Me.Label5.Location = New System.Drawing.Point(10, 197)
+        Me.Label5.Location = New System.Drawing.Point(10, 123)
         Me.Label5.Name = "Label5"
         Me.Label5.Size = New System.Drawing.Size(0, 13)
         Me.Label5.TabIndex = 5
