@@ -2,19 +2,9 @@
 ''' INI files through ConfigHelper and Updater.ReadIniValue, served by the kernel32 stand-in.
 ''' </summary>
 Public Class IniTests
-    Implements IDisposable
+    Inherits TempFolderTest
 
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "gu_ini_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly ini As String
-
-    Public Sub New()
-        Directory.CreateDirectory(folder)
-        ini = Path.Combine(folder, "landatia.ini")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(folder, True)
-    End Sub
+    Private ReadOnly ini As String = Path.Combine(folder, "landatia.ini")
 
     <Fact>
     Public Sub IniWriteAndIniReadKeepValuesBySectionAndKey()

@@ -2,17 +2,7 @@
 ''' RegSvr through the kernel32 stand-in, on a native library built here from C source.
 ''' </summary>
 Public Class RegSvrTests
-    Implements IDisposable
-
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "gu_regsvr_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(folder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(folder, True)
-    End Sub
+    Inherits TempFolderTest
 
     Private Function Run(command As String) As Integer
         Using p As Process = Process.Start(New ProcessStartInfo("/bin/sh", "-c """ & command & """") With {.UseShellExecute = False})

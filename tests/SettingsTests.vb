@@ -2,19 +2,9 @@
 ''' The settings job (MySettigns) and ConfigHelper's appSettings calls with their error paths.
 ''' </summary>
 Public Class SettingsTests
-    Implements IDisposable
+    Inherits TempFolderTest
 
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "gu_settings_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly file As String
-
-    Public Sub New()
-        Directory.CreateDirectory(folder)
-        file = Path.Combine(folder, "GammaUpdaterService.exe.config")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(folder, True)
-    End Sub
+    Private ReadOnly file As String = Path.Combine(folder, "GammaUpdaterService.exe.config")
 
     <Fact>
     Public Sub WriteConfigCreatesTheFileAndReadConfigGetsTheValuesBack()
