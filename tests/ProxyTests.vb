@@ -5,6 +5,9 @@ Public Class ProxyTests
     <Fact>
     Public Sub RunsTheUpdateInItsOwnDomainAndPassesTheMessagesOn()
         Using inst As New InstallFolder()
+            Dim settings As String = inst.Install & "GammaUpdaterService.exe.config"
+            ConfigHelper.WriteSetting("RegisterAll", "1", ConfigHelper.LoadConfigDocument(settings), settings)
+            InstallFolder.WriteFile(inst.Root & "/crystal\Server\CRUFLgamma.dll", "crystal")
             Dim proxy As New Proxy.Proxy(inst.Install & "Updater.dll", "Dom1", "Updater.Updater")
             Dim messages As New List(Of String)
             AddHandler proxy.OnUpdate, Sub(m) messages.Add(m)
@@ -12,6 +15,8 @@ Public Class ProxyTests
             Assert.Equal("5Contabilita:Magazzino:", messages(0))
             Assert.StartsWith("2Magazzino:", messages.Last(Function(m) m.StartsWith("2")))
             Assert.False(proxy.CanInterrupt)
+            Assert.Equal("0", ConfigHelper.ReadConfigFromFile(settings, "RegisterAll"))
+            Assert.Equal("crystal", IO.File.ReadAllText(inst.Root & "/crystal\Client\CRUFLgamma.dll"))
             Assert.EndsWith("Aggiornamento Gamma terminato" & Environment.NewLine, inst.LastLog())
             Assert.DoesNotContain(AppDomain.CurrentDomain.GetAssemblies(), Function(a) a.Location = inst.Install & "Updater.dll")
         End Using
