@@ -59,7 +59,19 @@ Friend Class InstallFolder
     End Sub
 
     Public Function LastLog() As String
-        Return IO.File.ReadAllText(New DirectoryInfo(Logs).GetFiles("Log_*").OrderBy(Function(f) f.LastWriteTimeUtc).Last().FullName)
+        Return IO.File.ReadAllText(ConfigHelper.MaxFileName(Logs))
+    End Function
+
+    Public Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Dim deadline As Date = Now.AddSeconds(15)
+        While Not condition() AndAlso Now < deadline
+            Threading.Thread.Sleep(200)
+        End While
+        Return condition()
+    End Function
+
+    Public Function AllLogs() As String
+        Return String.Concat(Directory.GetFiles(Logs).Select(Function(f) IO.File.ReadAllText(f)))
     End Function
 
     Public Shared Function Listening(port As Integer) As Boolean

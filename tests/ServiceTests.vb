@@ -77,19 +77,20 @@ Public Class ServiceTests
     <Fact>
     Public Sub CommandXInterruptsARunningUpdate()
         Using inst As New InstallFolder()
-            inst.AddSlowFile(3)
+            inst.AddSlowFile(4)
             inst.StartService()
             Dim interrupt As Action = Sub()
-                                          Threading.Thread.Sleep(1500)
+                                          Threading.Thread.Sleep(2000)
                                           inst.Send("X", 5)
                                       End Sub
             inst.Send("A", 10, interrupt)
-            Threading.Thread.Sleep(3000)
-            Assert.Contains("Aggiornamento Gamma interrotto dall' utente", inst.LastLog())
+            Assert.True(InstallFolder.WaitFor(Function() inst.AllLogs().Contains("Aggiornamento Gamma interrotto dall' utente")))
             Assert.False(IO.File.Exists(inst.Client & "MAGAZ\mag.txt"))
+            ' The interrupted run ends only after its log line, when its domain is unloaded.
+            Threading.Thread.Sleep(3000)
 
             inst.Send("A", 20)
-            Assert.EndsWith("Aggiornamento Gamma terminato" & Environment.NewLine, inst.LastLog())
+            Assert.True(InstallFolder.WaitFor(Function() inst.LastLog().EndsWith("Aggiornamento Gamma terminato" & Environment.NewLine)))
             Assert.True(IO.File.Exists(inst.Client & "MAGAZ\mag.txt"))
         End Using
     End Sub
