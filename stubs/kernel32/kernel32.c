@@ -216,31 +216,23 @@ int FreeLibrary(void *module)
     return dlclose(module) == 0;
 }
 
-/* Exit status of the processes started here, by id, once they have ended. */
-static struct { int pid, status, done; } ended[64];
+/* Exit status of the last processes started here that have ended, by id. */
+static struct { int pid, status; } ended[64];
+static int next_slot;
 
-static int *status_of(int pid)
+/* 1 and the exit status once pid has ended (waiting for it when block is set), 0 while it runs,
+ * -1 on failure. */
+static int reap(int pid, int block, int *status)
 {
     for (int i = 0; i < 64; i++)
-        if (ended[i].pid == pid) return &ended[i].status;
-    return NULL;
-}
-
-/* Reaps pid when it has ended (or waits for it); 1 when it has ended. */
-static int reap(int pid, int block)
-{
-    int i, free_slot = -1, status;
-    for (i = 0; i < 64; i++) {
-        if (ended[i].pid == pid && ended[i].done) return 1;
-        if (ended[i].pid == pid) break;
-        if (!ended[i].pid && free_slot < 0) free_slot = i;
-    }
-    pid_t r = waitpid(pid, &status, block ? 0 : WNOHANG);
+        if (ended[i].pid == pid) { *status = ended[i].status; return 1; }
+    int s;
+    pid_t r = waitpid(pid, &s, block ? 0 : WNOHANG);
     if (r != pid) return r < 0 ? -1 : 0;
-    if (i == 64) i = free_slot >= 0 ? free_slot : 0;
-    ended[i].pid = pid;
-    ended[i].status = WIFEXITED(status) ? WEXITSTATUS(status) : 1;
-    ended[i].done = 1;
+    *status = WIFEXITED(s) ? WEXITSTATUS(s) : 1;
+    ended[next_slot].pid = pid;
+    ended[next_slot].status = *status;
+    next_slot = (next_slot + 1) % 64;
     return 1;
 }
 
@@ -263,9 +255,10 @@ int CreateProcessA(const char *app, const char *cmdline, int pa, int ta, int inh
 /* 0 when the process has ended, 258 on timeout, -1 on failure; -1 as the time waits forever. */
 int WaitForSingleObject(int handle, int milliseconds)
 {
-    if (milliseconds == -1) return reap(handle, 1) == 1 ? 0 : -1;
+    int status;
+    if (milliseconds == -1) return reap(handle, 1, &status) == 1 ? 0 : -1;
     for (int waited = 0;; waited += 10) {
-        int r = reap(handle, 0);
+        int r = reap(handle, 0, &status);
         if (r) return r == 1 ? 0 : -1;
         if (waited >= milliseconds) return 258;
         struct timespec t = { 0, 10000000 };
@@ -275,9 +268,9 @@ int WaitForSingleObject(int handle, int milliseconds)
 
 int GetExitCodeProcess(int handle, int *code)
 {
-    int r = reap(handle, 0);
+    int status, r = reap(handle, 0, &status);
     if (r < 0) return 0;
-    *code = r == 1 ? *status_of(handle) : 259; /* STILL_ACTIVE */
+    *code = r == 1 ? status : 259; /* STILL_ACTIVE */
     return 1;
 }
 
