@@ -6,11 +6,7 @@ Public Class AutoUpdaterTests
     <Fact>
     Public Sub AfterTheSelfUpdateItStartsGammaUpdaterAndCloses()
         Using inst As New InstallFolder(fixedPort:=8000)
-            InstallFolder.WriteFile(inst.Install & "CHECKSETUP", "[CheckProcessiStd]" & vbCrLf)
-            For Each name As String In {"Updater.dll", "GammaUpdater.exe", "Configurazione.exe", "CHECKSETUP"}
-                IO.File.Copy(inst.Install & name, inst.Updates & name)
-                IO.File.SetLastWriteTimeUtc(inst.Updates & name, New Date(2030, 1, 1))
-            Next
+            inst.AddNewerUpdates()
             inst.StartService()
             Dim psi As New ProcessStartInfo("mono", "AutoUpdater.exe") With {.UseShellExecute = False, .WorkingDirectory = inst.Install, .RedirectStandardOutput = True}
             Using autoUpdater As Process = Process.Start(psi)

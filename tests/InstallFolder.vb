@@ -44,6 +44,20 @@ Friend Class InstallFolder
         End If
     End Sub
 
+    ''' <summary>
+    ''' Puts copies of the files command B updates into UpdtaterUpdatePath, dated Newer.
+    ''' </summary>
+    Public Sub AddNewerUpdates()
+        WriteFile(Install & "CHECKSETUP", "[CheckProcessiStd]" & vbCrLf)
+        For Each name As String In SelfUpdateFiles
+            IO.File.Copy(Install & name, Updates & name)
+            IO.File.SetLastWriteTimeUtc(Updates & name, Newer)
+        Next
+    End Sub
+
+    Public Shared ReadOnly SelfUpdateFiles As String() = {"Updater.dll", "GammaUpdater.exe", "Configurazione.exe", "CHECKSETUP"}
+    Public Shared ReadOnly Newer As New Date(2030, 1, 1)
+
     Public Shared Sub WriteFile(file As String, text As String)
         IO.File.WriteAllText(file, text)
     End Sub

@@ -54,22 +54,15 @@ Public Class ServiceTests
     <Fact>
     Public Sub CommandBReplacesNewerFilesOrReportsAMissingOne()
         Using inst As New InstallFolder()
-            For Each name As String In {"Updater.dll", "GammaUpdater.exe", "Configurazione.exe"}
-                IO.File.Copy(inst.Install & name, inst.Updates & name)
-            Next
-            InstallFolder.WriteFile(inst.Updates & "CHECKSETUP", "[CheckProcessiStd]" & vbCrLf)
-            Dim newer As New Date(2030, 1, 1)
-            For Each f As String In Directory.GetFiles(inst.Updates)
-                IO.File.SetLastWriteTimeUtc(f, newer)
-            Next
+            inst.AddNewerUpdates()
             inst.StartService()
             Assert.Equal("91.0.0.0:0-OK-", inst.Send("B", 3))
-            For Each name As String In {"Updater.dll", "GammaUpdater.exe", "Configurazione.exe", "CHECKSETUP"}
-                Assert.Equal(newer, IO.File.GetLastWriteTimeUtc(inst.Install & name))
+            For Each name As String In InstallFolder.SelfUpdateFiles
+                Assert.Equal(InstallFolder.Newer, IO.File.GetLastWriteTimeUtc(inst.Install & name))
             Next
 
             IO.File.Delete(inst.Install & "Configurazione.exe")
-            IO.File.SetLastWriteTimeUtc(inst.Updates & "Configurazione.exe", newer.AddDays(1))
+            IO.File.SetLastWriteTimeUtc(inst.Updates & "Configurazione.exe", InstallFolder.Newer.AddDays(1))
             Assert.StartsWith("91.0.0.0:0-Errore: ", inst.Send("B", 3))
         End Using
     End Sub
