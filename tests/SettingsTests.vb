@@ -53,6 +53,10 @@ Public Class SettingsTests
         ConfigHelper.RemoveSetting("IpClient", ConfigHelper.LoadConfigDocument(file), file)
         Assert.Equal("", ConfigHelper.ReadConfigFromFile(file, "IpClient"))
         Assert.Equal(1, ConfigHelper.LoadConfigDocument(file).SelectNodes("//add").Count)
+
+        IO.File.WriteAllText(file, "<configuration><connectionStrings><add name=""Gamma"" connectionString=""x"" /></connectionStrings>" &
+            "<appSettings><add key=""IpClient"" value=""127.0.0.1"" /></appSettings></configuration>")
+        Assert.Equal("127.0.0.1", ConfigHelper.ReadConfigFromFile(file, "IpClient"))
     End Sub
 
     <Fact>

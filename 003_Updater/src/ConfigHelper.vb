@@ -73,7 +73,7 @@ Public Class ConfigHelper
 
     ''' <summary>
     ''' Empty strings are rejected for section, key and value alike. The INI file must already
-    ''' exist.
+    ''' exist, and a failed write throws.
     ''' </summary>
     Public Shared Sub UpdateLandaTiaIni(ByVal file As String, section As String, key As String, Value As String)
         If (Not IO.File.Exists(file)) Then
@@ -93,14 +93,14 @@ Public Class ConfigHelper
         End If
 
         Try
-            WritePrivateProfileString(section, key, Value, file)
+            IniWrite(file, section, key, Value, True)
         Catch
             Throw
         End Try
     End Sub
 
     ''' <summary>
-    ''' Always writes the key VersioneApp in the Setup section.
+    ''' Always writes the key VersioneApp in the Setup section. A failed write throws.
     ''' </summary>
     Public Shared Sub UpdateLandaTiaIniProgramVersion(ByVal file As String, version As String)
         If (Not IO.File.Exists(file)) Then
@@ -112,7 +112,7 @@ Public Class ConfigHelper
         End If
 
         Try
-            WritePrivateProfileString("Setup", "VersioneApp", version, file)
+            IniWrite(file, "Setup", "VersioneApp", version, True)
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
         End Try
@@ -340,7 +340,7 @@ Public Class ConfigHelper
 
     ''' <summary>
     ''' Unlike ReadConfigFormFile, a missing key returns "" instead of throwing. The first matching
-    ''' add element anywhere in the document wins.
+    ''' add element anywhere in the document wins; add elements without a key are passed over.
     ''' </summary>
     Public Shared Function ReadConfigFromFile(xmldocument As String, attributevalue As String) As String
         Dim xmlDoc As XmlDocument = New XmlDocument()
@@ -349,7 +349,7 @@ Public Class ConfigHelper
             Dim nodelist As XmlNodeList = xmlDoc.GetElementsByTagName("add")
 
             For Each node As XmlNode In nodelist
-                If node.Attributes("key").Value = attributevalue Then
+                If node.Attributes("key") IsNot Nothing AndAlso node.Attributes("key").Value = attributevalue Then
                     Return node.Attributes("value").Value
                 End If
             Next

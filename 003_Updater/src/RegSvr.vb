@@ -8,7 +8,7 @@ Imports System.threading
 ''' <summary>
 ''' Registers a COM library by calling its own DllRegisterServer or DllUnregisterServer export
 ''' in this process, instead of starting regsvr32. A library loaded by CallPointerMethod stays
-''' loaded until Dispose.
+''' loaded until the next call or Dispose.
 ''' </summary>
 Public Class RegSvr
     Implements IDisposable
@@ -23,6 +23,7 @@ Public Class RegSvr
     Friend Declare Function GetExitCodeThread Lib "kernel32" (ByVal hThread As Integer, ByRef lpExitCode As Integer) As Integer
     Friend Declare Function CreateThread Lib "kernel32" (ByRef lpThreadAttributes As Object, ByVal dwStackSize As Integer, ByVal lpStartAddress As Integer, ByVal lParameter As Integer, ByVal dwCreationFlags As Integer, ByRef lpThreadId As Integer) As Integer
     Friend Declare Sub ExitThread Lib "kernel32" (ByVal dwExitCode As Integer)
+    Friend Declare Function TerminateThread Lib "kernel32" (ByVal hThread As Integer, ByVal dwExitCode As Integer) As Integer
     ' --------------------------------------------------------------------------
     ' PinvoKe-ing the Library functions
     ' --------------------------------------------------------------------------
@@ -59,7 +60,7 @@ Public Class RegSvr
 
     ''' <summary>
     ''' Holds the module loaded by CallPointerMethod so the export's code stays mapped after the
-    ''' call. Dispose frees it.
+    ''' call. The next call or Dispose frees it.
     ''' </summary>
     Private hLib As IntPtr
 
@@ -107,6 +108,7 @@ Public Class RegSvr
         Dim p As IntPtr
         Dim m As PointerToMethodInvoker
 
+        If IntPtr.Zero <> hLib Then FreeLibrary(hLib)
         hLib = LoadLibrary(filePath)
         If IntPtr.Zero = hLib Then
             ' Read straight after the failing call, before any other P/Invoke can replace the
@@ -166,7 +168,7 @@ Public Class RegSvr
         Dim ExitCodeCreate As Boolean
         Dim wm As MsgBoxResult
 
-        Dim errorCode As Integer = Marshal.GetLastWin32Error()
+        Dim errorCode As Integer
         LibHandleUniCOWS = 0
         LibHandle = 0
 
@@ -206,7 +208,9 @@ Public Class RegSvr
                     ' Every branch either ends the loop or throws, so the loop body runs once.
                     returnCode = WaitForSingleObject(ThreadHandle, 20000)
                     If returnCode = WAIT_FAILED Then
-                        If ProcHandle = "PROC_REG" Then
+                        errorCode = Marshal.GetLastWin32Error()
+                        CloseHandle(ThreadHandle)
+                        If ProcedureName = PROC_REG Then
                             Throw New ComponentModel.Win32Exception(errorCode, ActiveXFileName + " non registrato.")
                         Else
                             Throw New ComponentModel.Win32Exception(errorCode, ActiveXFileName + " non deregistrato.")
@@ -221,12 +225,14 @@ Public Class RegSvr
                         End If
                         ExitCodeCreate = True
                     Else 'must be timeout...
+                        ' The worker is ended before the libraries its code runs in are freed.
+                        GetExitCodeThread(ThreadHandle, returnCode)
+                        TerminateThread(ThreadHandle, returnCode)
+                        CloseHandle(ThreadHandle)
                         FreeLibrary(LibHandle)
                         If LibHandleUniCOWS <> 0 Then
                             Call FreeLibrary(LibHandleUniCOWS)
                         End If
-                        returnCode = GetExitCodeThread(ThreadHandle, returnCode)
-                        ExitThread(returnCode)
                         ExitCodeCreate = True
                     End If
                 End While
@@ -247,6 +253,9 @@ Public Class RegSvr
         startInfo.cb = Len(startInfo)
         Dim l As Integer
         l = CreateProcess(Nothing, CommandLineToExecute, 0, 0, 1, NORMAL_PRIORITY_CLASS, 0, vbNullString, startInfo, threadInfo)
+        If l = 0 Then
+            Throw New ComponentModel.Win32Exception(Marshal.GetLastWin32Error())
+        End If
         ' l is reused: first it holds the wait result, then GetExitCodeProcess overwrites it
         ' with the exit code.
         l = WaitForSingleObject(threadInfo.hProcess, INFINITE)

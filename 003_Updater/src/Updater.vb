@@ -59,7 +59,11 @@ Public Class Updater
         End If
         Select Case m
             Case "A" 'Aggiorna
-                GammaUpdate()
+                Try
+                    GammaUpdate()
+                Finally
+                    intr = False
+                End Try
                 Exit Sub
             Case "B" 'Interrompi
                 Interrupt()
@@ -183,6 +187,7 @@ Public Class Updater
             If IO.File.Exists(clientPath & "FRAMEWORK\EXE\setupincorso") Then
                 IO.File.Delete(clientPath & "FRAMEWORK\EXE\setupincorso")
             End If
+            StartServices()
             Throw
         Catch ex As Exception
             'cancello file lock
@@ -190,6 +195,7 @@ Public Class Updater
                 IO.File.Delete(clientPath & "FRAMEWORK\EXE\setupincorso")
             End If
             ConfigHelper.writeErrorLog("Aggiornamento, possibili cause", ex.ToString(), strlogfile)
+            StartServices()
         End Try
     End Sub
 
@@ -237,27 +243,28 @@ Public Class Updater
             tsServiceStopped = New List(Of String)
             For Each tsService As String In tsServiceNames
                 If DoesServiceExist(tsService) Then
-                    Dim sc As New ServiceController(tsService)
-                    If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
-                        Try
-                            ' Stop the service.
-                            ConfigHelper.writeLog("Interruzione " & tsService, strlogfile)
-                            sc.Stop()
-                            ' Wait for the service to stop.
-                            sc.WaitForStatus(ServiceControllerStatus.Stopped)
-                            ' Write the new status of the service.
-                            ConfigHelper.writeLog(String.Format("The {1} service status is now set to {0}.", sc.Status.ToString(), tsService), strlogfile)
-                        Catch ex As InvalidOperationException
-                            ' In the event the process is unable to stop.
-                            ConfigHelper.writeLog(String.Format("Could not stop the {0} service: {1}", tsService, ex.Message), strlogfile)
-                        Finally
-                            If sc.Status <> ServiceProcess.ServiceControllerStatus.Stopped Then
-                                msgErr &= " - " & tsService & vbNewLine
-                            Else
-                                tsServiceStopped.Add(tsService)
-                            End If
-                        End Try
-                    End If
+                    Using sc As New ServiceController(tsService)
+                        If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
+                            Try
+                                ' Stop the service.
+                                ConfigHelper.writeLog("Interruzione " & tsService, strlogfile)
+                                sc.Stop()
+                                ' Wait for the service to stop.
+                                sc.WaitForStatus(ServiceControllerStatus.Stopped)
+                                ' Write the new status of the service.
+                                ConfigHelper.writeLog(String.Format("The {1} service status is now set to {0}.", sc.Status.ToString(), tsService), strlogfile)
+                            Catch ex As InvalidOperationException
+                                ' In the event the process is unable to stop.
+                                ConfigHelper.writeLog(String.Format("Could not stop the {0} service: {1}", tsService, ex.Message), strlogfile)
+                            Finally
+                                If sc.Status <> ServiceProcess.ServiceControllerStatus.Stopped Then
+                                    msgErr &= " - " & tsService & vbNewLine
+                                Else
+                                    tsServiceStopped.Add(tsService)
+                                End If
+                            End Try
+                        End If
+                    End Using
                 End If
             Next
 
@@ -279,25 +286,26 @@ Public Class Updater
         Try
             Dim msgErr As String = ""
             For Each tsService As String In tsServiceStopped
-                Dim sc As New ServiceController(tsService)
-                If sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
-                    Try
-                        ' Start the service if the current status is stopped.
-                        sc.Start()
-                        ' Wait for the service to start.
-                        sc.WaitForStatus(ServiceControllerStatus.Running)
-                        ' Write the new status of the service.
-                        ConfigHelper.writeLog(String.Format("The {1} service status is now set to {0}.", sc.Status.ToString(), tsService), strlogfile)
-                    Catch ex As InvalidOperationException
-                        ' In the event the process is unable to start.
-                        ConfigHelper.writeLog(String.Format("Could not start the {0} service: {1}", tsService, ex.Message), strlogfile)
-                    Finally
-                        If sc.Status <> ServiceProcess.ServiceControllerStatus.Running Then
-                            msgErr &= " - " & tsService & vbNewLine
-                            ConfigHelper.writeLog(String.Format("Could not start the {0} service.", tsService), strlogfile)
-                        End If
-                    End Try
-                End If
+                Using sc As New ServiceController(tsService)
+                    If sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
+                        Try
+                            ' Start the service if the current status is stopped.
+                            sc.Start()
+                            ' Wait for the service to start.
+                            sc.WaitForStatus(ServiceControllerStatus.Running)
+                            ' Write the new status of the service.
+                            ConfigHelper.writeLog(String.Format("The {1} service status is now set to {0}.", sc.Status.ToString(), tsService), strlogfile)
+                        Catch ex As InvalidOperationException
+                            ' In the event the process is unable to start.
+                            ConfigHelper.writeLog(String.Format("Could not start the {0} service: {1}", tsService, ex.Message), strlogfile)
+                        Finally
+                            If sc.Status <> ServiceProcess.ServiceControllerStatus.Running Then
+                                msgErr &= " - " & tsService & vbNewLine
+                                ConfigHelper.writeLog(String.Format("Could not start the {0} service.", tsService), strlogfile)
+                            End If
+                        End Try
+                    End If
+                End Using
 
                 If Not String.IsNullOrEmpty(msgErr) Then
                     ConfigHelper.writeLog(String.Format("Non è stato possibile avviare i seguenti servizi: {0}", msgErr), strlogfile)
@@ -754,6 +762,7 @@ Public Class Updater
                         IO.Directory.CreateDirectory(IO.Path.Combine(path, foldername))
                         Me.files.Add(foldername)
                     Catch
+                        Throw
                     End Try
                 End If
             Catch ex As Exception
@@ -826,17 +835,19 @@ Public Class Updater
 
     Public Function DllUnregisterServer(ByVal pfile As String) As Boolean
 
+        Dim newDomain As System.AppDomain = Nothing
         Try
-            Dim newDomain As System.AppDomain = System.AppDomain.CreateDomain("Executor")
-            Dim asm As Reflection.Assembly = newDomain.Load(pfile)
+            newDomain = System.AppDomain.CreateDomain("Executor")
+            Dim asm As Reflection.Assembly = newDomain.Load(Reflection.AssemblyName.GetAssemblyName(pfile))
             Dim regsvr As System.Runtime.InteropServices.RegistrationServices = New System.Runtime.InteropServices.RegistrationServices
             Dim ris As Boolean = regsvr.UnregisterAssembly(asm)
             asm = Nothing
             regsvr = Nothing
-            System.AppDomain.Unload(newDomain)
             Return ris
         Catch ex As Exception
             Return False
+        Finally
+            If newDomain IsNot Nothing Then System.AppDomain.Unload(newDomain)
         End Try
 
 
