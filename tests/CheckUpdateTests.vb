@@ -94,9 +94,30 @@ Public Class CheckUpdateTests
             Assert.Equal({"PERS"}, ahead.CreateModuleList())
             Assert.Empty(ahead.CreateModuleDictionary(False))
             Assert.Equal(4, ahead.CreateModuleDictionary(True).Count)
+            IO.File.Delete(server & "FRAMEWORK\EXE\Moduli_pers.csv")
+            Assert.Empty(ahead.CreateModuleList())
+            Assert.Empty(ahead.CreateModuleList(0))
         End Using
 
         SetVersion(client, "01.02.00.0002")
         Assert.Empty(New CheckUpdate().CreateModuleList())
+    End Sub
+
+    <Fact>
+    Public Sub AClientIniThatCannotBeWrittenIsReported()
+        SetVersion(server, "01.01.00.0002")
+        SetVersion(client, "01.00.00.0001")
+        Dim ini As String = client & "FRAMEWORK\EXE\landatia.ini"
+        Dim immutable As Action(Of String) = Sub(flag) Process.Start("chattr", flag & " " & ini.Replace("\", "/")).WaitForExit()
+        immutable("+i")
+        Try
+            Assert.Throws(Of Exception)(Sub() ConfigHelper.UpdateLandaTiaIni(ini, "Directory", "DirectorySource", client))
+            Using check As New CheckUpdate()
+                Assert.Throws(Of Exception)(Sub() check.UpdateLandaTiaIni())
+            End Using
+        Finally
+            immutable("-i")
+        End Try
+        Assert.Equal("01.00.00.0001", ConfigHelper.IniRead(ini, "Setup", "VersioneApp"))
     End Sub
 End Class

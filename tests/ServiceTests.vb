@@ -56,14 +56,38 @@ Public Class ServiceTests
         Using inst As New InstallFolder()
             inst.AddNewerUpdates()
             inst.StartService()
+            ' A client that resets its connection leaves the service listening.
+            Using reset As New Net.Sockets.TcpClient("127.0.0.1", inst.Port)
+                reset.LingerState = New Net.Sockets.LingerOption(True, 0)
+            End Using
             Assert.Equal("91.0.0.0:0-OK-", inst.Send("B", 3))
             For Each name As String In InstallFolder.SelfUpdateFiles
                 Assert.Equal(InstallFolder.Newer, IO.File.GetLastWriteTimeUtc(inst.Install & name))
             Next
 
+            IO.File.Delete(inst.Updates & "Updater.dll")
+            Assert.StartsWith("91.0.0.0:0-Errore: ", inst.Send("B", 3))
+
             IO.File.Delete(inst.Install & "Configurazione.exe")
             IO.File.SetLastWriteTimeUtc(inst.Updates & "Configurazione.exe", InstallFolder.Newer.AddDays(1))
             Assert.StartsWith("91.0.0.0:0-Errore: ", inst.Send("B", 3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnotherConnectionDuringAnUpdateGetsOnlyItsOwnReply()
+        Using inst As New InstallFolder()
+            inst.AddSlowFile(3)
+            inst.StartService()
+            Dim reply As String = Nothing
+            Dim selfUpdate As Action = Sub()
+                                           Threading.Thread.Sleep(1500)
+                                           reply = inst.Send("B", 5)
+                                       End Sub
+            Dim update As String = inst.Send("A", 20, selfUpdate)
+            Assert.StartsWith("91.0.0.0:0-Errore: ", reply)
+            Assert.DoesNotContain("Magazzino", reply)
+            Assert.Contains("-2Magazzino:", update)
         End Using
     End Sub
 

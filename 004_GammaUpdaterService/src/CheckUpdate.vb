@@ -223,7 +223,7 @@ Public Class CheckUpdate
                     If Not String.Equals(Path.GetFileName(data), fileModuliPers, StringComparison.OrdinalIgnoreCase) Then md.AddRange(ConfigHelper.ReadFromGammaModuleFile(data))
                 Next
             Else
-                If Not IsUpdatePers AndAlso File.Exists(serverPath & DirectoryFramework & fileModuli) Then ' copia file moduli solo pers
+                If Not IsUpdatePers AndAlso File.Exists(serverPath & DirectoryFramework & fileModuliPers) Then ' copia file moduli solo pers
                     md.AddRange(ConfigHelper.ReadFromGammaModuleFile(serverPath & DirectoryFramework & fileModuliPers))
                 End If
             End If
@@ -260,7 +260,7 @@ Public Class CheckUpdate
                     If Not String.Equals(Path.GetFileName(data), fileModuliPers, StringComparison.OrdinalIgnoreCase) Then md.AddRange(ConfigHelper.ReadFromGammaModuleFile(data, column))
                 Next
             Else
-                If Not IsUpdatePers AndAlso File.Exists(serverPath & DirectoryFramework & fileModuli) Then ' copia file moduli solo pers
+                If Not IsUpdatePers AndAlso File.Exists(serverPath & DirectoryFramework & fileModuliPers) Then ' copia file moduli solo pers
                     md.AddRange(ConfigHelper.ReadFromGammaModuleFile(serverPath & DirectoryFramework & fileModuliPers, column))
                 End If
             End If
@@ -341,7 +341,7 @@ Public Class CheckUpdate
         Catch ex As ArgumentOutOfRangeException
             Throw
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -357,8 +357,8 @@ Public Class CheckUpdate
             ' Setup.exe -u C:\G".
             My.Computer.Registry.SetValue(uinstallRegistryPath, "UninstallString", destinationDirectory + "\Framework\exe\" + name + " Setup.exe -u " + destinationDirectory)
             My.Computer.Registry.SetValue(uinstallRegistryPath, "DisplayVersion", version)
-            ' The date text follows the current culture's default format.
-            My.Computer.Registry.SetValue(uinstallRegistryPath, "InstallDate", DateTime.Now.ToString)
+            ' The date is written as yyyyMMdd, the form the program list reads.
+            My.Computer.Registry.SetValue(uinstallRegistryPath, "InstallDate", DateTime.Now.ToString("yyyyMMdd"))
             My.Computer.Registry.SetValue(uinstallRegistryPath, "InstallLocation", destinationDirectory)
         Catch ex As Exception
             Throw

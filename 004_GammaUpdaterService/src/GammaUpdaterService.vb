@@ -28,6 +28,8 @@ Public Class GammaUpdaterService
     'Impostazione variabili
     Dim server As TcpListener = Nothing
     Dim client As TcpClient
+    ' The connection that started the running update (command A): its progress goes there.
+    Private upClient As TcpClient
     Private port As String
     Private localAddr As IPAddress
     Private stream As NetworkStream = Nothing
@@ -233,7 +235,7 @@ Public Class GammaUpdaterService
             ' Start listening for client requests. 
             server.Start()
 
-            While True
+            While server.Server.IsBound
                 DoBeginAcceptSocket(server)
             End While
         Catch e As ArgumentException
@@ -276,6 +278,8 @@ Public Class GammaUpdaterService
             ' la Socket è stata chiusa
             ' quindi non ho connessione da
             ' reclamare, quindi esco
+            cliConn.Set()
+            Return
         End Try
 
 
@@ -284,16 +288,25 @@ Public Class GammaUpdaterService
         ' di ripartire e riprendere l'ascolto
         ' su nuove richieste di connessione in ingresso.
 
-        ListenAll()
-        cliConn.Set()
+        Try
+            ListenAll()
+        Catch ex As Exception
+            ConfigHelper.writeErrorLog("Connessione client non riuscita", ex.Message, basepath & "ErrorSocketLog.txt")
+        Finally
+            cliConn.Set()
+        End Try
 
 
     End Sub
     Private Sub ListenAll()
-
-        stream = client.GetStream()
-        Dim result As String = ReadStream(stream)
-        Analyze(result)
+        Try
+            stream = client.GetStream()
+            Dim result As String = ReadStream(stream)
+            Analyze(result)
+        Finally
+            ' Only an update's connection stays open: the update closes it when it ends.
+            If client IsNot upClient Then client.Close()
+        End Try
     End Sub
     Private Sub Analyze(result As String)
         If updaterUpdate = "" Then
@@ -303,9 +316,10 @@ Public Class GammaUpdaterService
         InitCustomProperties(InitType.UpFile)
         versionUpdater = ConfigHelper.ReadFileVersion(basepath & "Updater.dll")
         writeAllCustomProperties()
-        ServicesLiveUpdate_OnUpdate("9" & versionUpdater & ":0")
+        WriteStream(client.GetStream(), "9" & versionUpdater & ":0")
         If err = False Then
             If result.Equals("A") Then
+                upClient = client
                 upThread = New Thread(AddressOf MethodStart)
                 upThread.Start()
                 Console.WriteLine("upThread Avviato con id " & upThread.ManagedThreadId.ToString() & " !")
@@ -374,8 +388,8 @@ Public Class GammaUpdaterService
             proxy.Interrupt()
 
         End If
-        If Not (client Is Nothing) Then
-            client.Close()
+        If Not (upClient Is Nothing) Then
+            upClient.Close()
 
         End If
     End Sub
@@ -429,6 +443,7 @@ Public Class GammaUpdaterService
                 ConfigHelper.writeLog("servizio aggiornato alla versione: " & ConfigHelper.ReadAssemblyVersion(basepath & name), strLogFile)
             Catch ex As Exception
                 ConfigHelper.writeLog("errore aggiornamento " & name & " ver: " & ConfigHelper.ReadAssemblyVersion(basepath & name), strLogFile)
+                Throw
 
             End Try
         End If
@@ -449,6 +464,7 @@ Public Class GammaUpdaterService
                 ConfigHelper.writeLog("programma aggiornato alla versione: " & ConfigHelper.ReadAssemblyVersion(basepath & name), strLogFile)
             Catch ex As Exception
                 ConfigHelper.writeLog("errore aggiornamento " & name & " ver: " & ConfigHelper.ReadAssemblyVersion(basepath & name), strLogFile)
+                Throw
 
             End Try
         End If
@@ -462,6 +478,7 @@ Public Class GammaUpdaterService
             End If
         Catch ex As Exception
             ConfigHelper.writeLog("errore aggiornamento " & name & " ver: " & ConfigHelper.ReadAssemblyVersion(basepath & name), strLogFile)
+            Throw
         End Try
     End Sub
     Private Sub RemoveIcon(ByVal nomeLink As String)
@@ -482,7 +499,7 @@ Public Class GammaUpdaterService
 
     Public Sub ServicesLiveUpdate_OnUpdate(ByVal message As String)
         Try
-            WriteStream(client.GetStream(), message)
+            WriteStream(upClient.GetStream(), message)
         Catch
             Terminate()
             Return
