@@ -28,8 +28,8 @@ Public Class AutoUpdater
         Dim data As [Byte]()
         Try
             err = False
-            ' Upper bound 512 gives 513 bytes, so the decoded reply is always 513 characters and
-            ' Substring(0, 2) cannot run past the end.
+            ' Upper bound 512 gives 513 bytes. Only the bytes a read returns are decoded, so a reply
+            ' shorter than two characters makes Substring(0, 2) throw, shown as error 3.
             data = New [Byte](512) {}
 
             Dim responseData As [String]
@@ -58,7 +58,7 @@ Public Class AutoUpdater
                 Try
                     ' The first reply is discarded; only this second read is checked.
                     bytesRead = netStream.Read(data, 0, data.Length)
-                    responseData = System.Text.Encoding.ASCII.GetString(data)
+                    responseData = System.Text.Encoding.ASCII.GetString(data, 0, bytesRead)
 
                     If responseData.Substring(0, 2) = "OK" Then
                         Dim prcAutoUpdate As Process
