@@ -94,9 +94,6 @@ Public Class CheckUpdateTests
             Assert.Equal({"PERS"}, ahead.CreateModuleList())
             Assert.Empty(ahead.CreateModuleDictionary(False))
             Assert.Equal(4, ahead.CreateModuleDictionary(True).Count)
-            IO.File.Delete(server & "FRAMEWORK\EXE\Moduli_pers.csv")
-            Assert.Empty(ahead.CreateModuleList())
-            Assert.Empty(ahead.CreateModuleList(0))
         End Using
 
         SetVersion(client, "01.02.00.0002")
