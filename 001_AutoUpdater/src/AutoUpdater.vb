@@ -25,14 +25,14 @@ Public Class AutoUpdater
     ''' reply begins with "OK".
     ''' </summary>
     Sub ConnectAutoUpdate()
-        Dim data As [Byte]()
+        Dim data As Byte()
         Try
             err = False
             ' Upper bound 512 gives 513 bytes. Only the bytes a read returns are decoded, so a reply
             ' shorter than two characters makes Substring(0, 2) throw, shown as error 3.
-            data = New [Byte](512) {}
+            data = New Byte(512) {}
 
-            Dim responseData As [String]
+            Dim responseData As String
             responseData = ""
 
             ' The Finally block clears clientTcp, so each call opens a new connection.
@@ -43,7 +43,7 @@ Public Class AutoUpdater
             End If
 
             If (netStream.CanWrite And netStream.CanRead) Then
-                Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes("B")
+                Dim sendBytes As Byte() = Encoding.ASCII.GetBytes("B")
                 Dim bytesRead As Int32
                 updating = True
                 netStream.Write(sendBytes, 0, sendBytes.Length)

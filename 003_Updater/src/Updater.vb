@@ -423,8 +423,8 @@ Public Class Updater
         ElseIf (nome = "fwuo_gammacheck.exe" OrElse nome = "fwuo_printviewer.exe") Then
             Return True
         Else
-            Dim [ext] As String = filename.Extension.ToUpper()
-            If [ext] = ".DLL" OrElse [ext] = ".OCX" Then
+            Dim ext As String = filename.Extension.ToUpper()
+            If ext = ".DLL" OrElse ext = ".OCX" Then
                 Return True
             End If
         End If

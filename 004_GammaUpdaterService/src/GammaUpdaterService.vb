@@ -33,11 +33,11 @@ Public Class GammaUpdaterService
     Private port As String
     Private localAddr As IPAddress
     Private stream As NetworkStream = Nothing
-    Dim res(512) As [Byte]
+    Dim res(512) As Byte
     Dim data As String = Nothing
     Private proxy As Proxy.Proxy
     Private upThread As Thread = Nothing
-    Dim bytes(1) As [Byte]
+    Dim bytes(1) As Byte
     Private cliConn As New ManualResetEvent(False)
     Private updateJob As New ManualResetEvent(False)
     'varibili di configurazione
@@ -162,7 +162,7 @@ Public Class GammaUpdaterService
 
             port = MySett.PortClient
 
-            If [String].IsNullOrEmpty(port) Or port.Equals("0") Then
+            If String.IsNullOrEmpty(port) Or port.Equals("0") Then
                 port = "8000"
             End If
             localAddr = IPAddress.Parse(MySett.IpClient)
@@ -182,7 +182,7 @@ Public Class GammaUpdaterService
             Dim az As ProjectInstaller = New ProjectInstaller()
             Dim SPI As ServiceProcessInstaller = CType(az.Installers(0), ServiceProcessInstaller)
             Dim sp As ServiceAccount = SPI.Account
-            If Not [String].IsNullOrEmpty(clientPath) Then
+            If Not String.IsNullOrEmpty(clientPath) Then
                 ConfigHelper.writeLog("Inizalizzazione servizio", strLogFile)
                 ConfigHelper.writeLog("Versione GammaUpdater: " & versionUpdater, strLogFile)
                 ConfigHelper.writeLog("Percorso Client:" & clientPath, strLogFile)
@@ -202,7 +202,7 @@ Public Class GammaUpdaterService
             Catch ex As Exception
 
             End Try
-            If [String].IsNullOrEmpty(startName) Then startName = sp.ToString
+            If String.IsNullOrEmpty(startName) Then startName = sp.ToString
             ConfigHelper.writeLog("Servizio inizializzato con account " & startName, strLogFile)
         End If
     End Sub
@@ -241,12 +241,12 @@ Public Class GammaUpdaterService
         Catch e As ArgumentException
             ConfigHelper.writeErrorLog("Il Servivio GammaAutoUpdater verrà interrotto, possibili cause: ", e.Message, strLogFile)
             If Not (server Is Nothing) Then
-                server.[Stop]()
+                server.Stop()
             End If
         Catch e As SocketException
             ConfigHelper.writeErrorLog("Il Servivio GammaAutoUpdater verrà interrotto, possibili cause: ", e.Message, strLogFile)
             If Not (server Is Nothing) Then
-                server.[Stop]()
+                server.Stop()
             End If
 
         End Try
