@@ -87,7 +87,7 @@ Public Class AutoUpdater
 
     End Sub
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub AutoUpdater_Load(sender As Object, e As EventArgs) Handles Me.Load
         ConnectAutoUpdate()
     End Sub
 

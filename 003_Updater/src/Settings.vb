@@ -71,7 +71,7 @@ Friend Class BindingManager
     Private dictionaryClass As Dictionary(Of String, String)
     Private properties As PropertyInfo()
     Private propertyInf As PropertyInfo
-    Private ISett As ISettings
+    Private boundSettings As ISettings
 
 
     Sub New(obj As Object)
@@ -80,7 +80,7 @@ Friend Class BindingManager
 
     Public Sub Read()
         InitDictionary()
-        ISett.Read()
+        boundSettings.Read()
         InitClass()
     End Sub
 
@@ -90,20 +90,20 @@ Friend Class BindingManager
     ''' </summary>
     Public Sub Write()
         InitDictionary()
-        ISett.Save()
+        boundSettings.Save()
         InitClass()
     End Sub
 
     Private Sub InitDictionary()
-        dictionaryClass = ISett.GetDictionary
+        dictionaryClass = boundSettings.GetDictionary
         For Each p As PropertyInfo In properties
 
             propertyInf = settingsClass.GetType.GetProperty(p.Name)
             ' The first pass adds the keys. Later passes only overwrite the values.
             If dictionaryClass.Count = 0 Then
-                dictionaryClass.Add(p.Name, CStr(propertyInf.GetValue(ISett, Nothing)))
+                dictionaryClass.Add(p.Name, CStr(propertyInf.GetValue(boundSettings, Nothing)))
             Else
-                dictionaryClass(p.Name) = CStr(propertyInf.GetValue(ISett, Nothing))
+                dictionaryClass(p.Name) = CStr(propertyInf.GetValue(boundSettings, Nothing))
             End If
         Next
 
@@ -115,9 +115,9 @@ Friend Class BindingManager
             ' Only Boolean is converted. Every other property gets the raw string, so settings
             ' properties must be String or Boolean.
             If p.PropertyType.Name = "Boolean" Then
-                propertyInf.SetValue(ISett, CBool(ISett.GetDictionary()(p.Name)), Nothing)
+                propertyInf.SetValue(boundSettings, CBool(boundSettings.GetDictionary()(p.Name)), Nothing)
             Else
-                propertyInf.SetValue(ISett, ISett.GetDictionary()(p.Name), Nothing)
+                propertyInf.SetValue(boundSettings, boundSettings.GetDictionary()(p.Name), Nothing)
             End If
         Next
 
@@ -125,8 +125,8 @@ Friend Class BindingManager
 
     Private Sub initFields(obj As Object)
         settingsClass = obj
-        ISett = settingsClass
+        boundSettings = settingsClass
         properties = settingsClass.GetType.GetProperties
-        dictionaryClass = ISett.GetDictionary
+        dictionaryClass = boundSettings.GetDictionary
     End Sub
 End Class

@@ -179,9 +179,9 @@ Public Class GammaUpdaterService
             ConfigHelper.writeErrorLog("Log file mancante", Nothing, basepath & "ConfigLogError.txt")
 
         Else
-            Dim az As ProjectInstaller = New ProjectInstaller()
-            Dim SPI As ServiceProcessInstaller = CType(az.Installers(0), ServiceProcessInstaller)
-            Dim sp As ServiceAccount = SPI.Account
+            Dim installer As ProjectInstaller = New ProjectInstaller()
+            Dim processInstaller As ServiceProcessInstaller = CType(installer.Installers(0), ServiceProcessInstaller)
+            Dim account As ServiceAccount = processInstaller.Account
             If Not String.IsNullOrEmpty(clientPath) Then
                 ConfigHelper.writeLog("Inizalizzazione servizio", strLogFile)
                 ConfigHelper.writeLog("Versione GammaUpdater: " & versionUpdater, strLogFile)
@@ -202,7 +202,7 @@ Public Class GammaUpdaterService
             Catch ex As Exception
 
             End Try
-            If String.IsNullOrEmpty(startName) Then startName = sp.ToString
+            If String.IsNullOrEmpty(startName) Then startName = account.ToString
             ConfigHelper.writeLog("Servizio inizializzato con account " & startName, strLogFile)
         End If
     End Sub
@@ -253,7 +253,7 @@ Public Class GammaUpdaterService
 
     End Sub
 
-    Private Sub DoBeginAcceptSocket(ByVal Lis As TcpListener)
+    Private Sub DoBeginAcceptSocket(ByVal listener As TcpListener)
         ' Resetto l'evento in modo da poterlo usare,
         ' in questo modo il thread principale attende
         ' che sia settato prima di ripeterlo.
@@ -261,14 +261,12 @@ Public Class GammaUpdaterService
         ' Accetto la connessione in maniera asincrona
         ' passando il TcpListener per poter richiamare
         ' la EndAcceptTcpClient() nella callback
-        Lis.BeginAcceptTcpClient(New AsyncCallback(AddressOf MyAsynCallBack), Lis)
+        listener.BeginAcceptTcpClient(New AsyncCallback(AddressOf AcceptCallback), listener)
         ' blocco il thread in attesa che si esca
         ' dalla callback
         cliConn.WaitOne()
     End Sub
-    Private Sub MyAsynCallBack(ByVal ar As IAsyncResult)
-        ' Conversione dell'oggetto passato
-        Dim Lis As TcpListener = CType(ar.AsyncState, TcpListener)
+    Private Sub AcceptCallback(ByVal ar As IAsyncResult)
         ' Dichiarazione della connessione TCP
 
         ' Accetto la connessione client
