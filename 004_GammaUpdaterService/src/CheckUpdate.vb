@@ -25,16 +25,7 @@ Public Class CheckUpdate
     Sub New()
         Dim IsFirstInstall As Boolean = False
 
-        Try
-
-            LoadConfigSettings()
-
-
-        Catch ex As ArgumentOutOfRangeException
-            Throw
-        Catch ex As Exception
-            Throw
-        End Try
+        LoadConfigSettings()
 
         Try
             ' clientPath and serverPath are joined by plain concatenation, so the configured
@@ -118,18 +109,12 @@ Public Class CheckUpdate
         Dim path As String = AppDomain.CurrentDomain.BaseDirectory
         Dim configPath As String = path & "GammaUpdaterService.exe.config"
         If File.Exists(configPath) Then
-            Try
-                clientPath = ConfigHelper.ReadConfigFromFile(configPath, "GammaClientPath")
-                serverPath = ConfigHelper.ReadConfigFromFile(configPath, "GammaServerPath")
-                crystalClientPath = ConfigHelper.ReadConfigFromFile(configPath, "CrystalPathClient")
-                ' The first character of the configured value is dropped. An empty value throws
-                ' ArgumentOutOfRangeException, which reaches the constructor's caller.
-                gammaFileIni = ConfigHelper.ReadConfigFromFile(configPath, "LandaTiaFileIniPath").Substring(1)
-            Catch ex As ArgumentOutOfRangeException
-                Throw
-            Catch ex As Exception
-                Throw
-            End Try
+            clientPath = ConfigHelper.ReadConfigFromFile(configPath, "GammaClientPath")
+            serverPath = ConfigHelper.ReadConfigFromFile(configPath, "GammaServerPath")
+            crystalClientPath = ConfigHelper.ReadConfigFromFile(configPath, "CrystalPathClient")
+            ' The first character of the configured value is dropped. An empty value throws
+            ' ArgumentOutOfRangeException, which reaches the constructor's caller.
+            gammaFileIni = ConfigHelper.ReadConfigFromFile(configPath, "LandaTiaFileIniPath").Substring(1)
         Else
             ' file di configurazione non trovato
         End If
@@ -176,8 +161,8 @@ Public Class CheckUpdate
             Try
                 ' Only the fourth dot-separated part is compared. A version with fewer than four
                 ' parts throws, and the error is rewrapped below.
-                Dim cliPersVer As String = cliVer.Split(Convert.ToChar("."))(3)
-                Dim serPersVer As String = serVer.Split(Convert.ToChar("."))(3)
+                Dim cliPersVer As String = cliVer.Split("."c)(3)
+                Dim serPersVer As String = serVer.Split("."c)(3)
                 ' This is also a string comparison, so parts of different width may misorder.
                 If cliPersVer < serPersVer Then
                     flag = False
@@ -205,7 +190,7 @@ Public Class CheckUpdate
         Dim DirectoryFramework As String = "FRAMEWORK\EXE\"
         Dim fileModuli As String = "Moduli.csv"
         Dim fileModuliPers As String = "Moduli_pers.csv"
-        Dim moduleFiles As Object = Directory.EnumerateFiles(serverPath & DirectoryFramework, "Moduli_*.csv")
+        Dim moduleFiles As IEnumerable(Of String) = Directory.EnumerateFiles(serverPath & DirectoryFramework, "Moduli_*.csv")
 
 
         If Not IsUpdate AndAlso Not IsUpdatePers AndAlso File.Exists(serverPath & DirectoryFramework & fileModuli) AndAlso File.Exists(serverPath & DirectoryFramework & fileModuliPers) Then
@@ -242,7 +227,7 @@ Public Class CheckUpdate
         Dim DirectoryFramework As String = "FRAMEWORK\EXE\"
         Dim fileModuli As String = "Moduli.csv"
         Dim fileModuliPers As String = "Moduli_pers.csv"
-        Dim moduleFiles As Object = Directory.EnumerateFiles(serverPath & DirectoryFramework, "Moduli_*.csv")
+        Dim moduleFiles As IEnumerable(Of String) = Directory.EnumerateFiles(serverPath & DirectoryFramework, "Moduli_*.csv")
 
 
         If Not IsUpdate AndAlso Not IsUpdatePers AndAlso File.Exists(serverPath & DirectoryFramework & fileModuli) AndAlso File.Exists(serverPath & DirectoryFramework & fileModuliPers) Then
@@ -281,7 +266,7 @@ Public Class CheckUpdate
         Dim DirectoryFramework As String = "FRAMEWORK\EXE\"
         Dim fileModuli As String = "Moduli.csv"
         Dim fileModuliPers As String = "Moduli_pers.csv"
-        Dim moduleFiles As Object = Directory.EnumerateFiles(serverPath & DirectoryFramework, "Moduli_*.csv")
+        Dim moduleFiles As IEnumerable(Of String) = Directory.EnumerateFiles(serverPath & DirectoryFramework, "Moduli_*.csv")
 
         If install Or (Not IsUpdate AndAlso File.Exists(serverPath & DirectoryFramework & fileModuli)) Then
 
@@ -338,10 +323,6 @@ Public Class CheckUpdate
                 ' file was replaced.
                 Throw New System.IO.FileNotFoundException("Copiato " + serverPath + gammaFileIni + " in " + clientPath + gammaFileIni, ex)
             End If
-        Catch ex As ArgumentOutOfRangeException
-            Throw
-        Catch ex As Exception
-            Throw
         End Try
     End Sub
 
@@ -350,19 +331,15 @@ Public Class CheckUpdate
         ' needs administrative rights. A 32-bit process on 64-bit Windows is redirected to the
         ' WOW6432Node view.
         Dim uinstallRegistryPath As String = "HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\SolraDex " + name
-        Try
-            My.Computer.Registry.SetValue(uinstallRegistryPath, "DisplayName", "SolraDex " + name)
-            My.Computer.Registry.SetValue(uinstallRegistryPath, "DisplayIcon", destinationDirectory + "\Framework\exe\Startup.exe, -1")
-            ' For example, name "Gamma" and directory "C:\G" give "C:\G\Framework\exe\Gamma
-            ' Setup.exe -u C:\G".
-            My.Computer.Registry.SetValue(uinstallRegistryPath, "UninstallString", destinationDirectory + "\Framework\exe\" + name + " Setup.exe -u " + destinationDirectory)
-            My.Computer.Registry.SetValue(uinstallRegistryPath, "DisplayVersion", version)
-            ' The date is written as yyyyMMdd, the form the program list reads.
-            My.Computer.Registry.SetValue(uinstallRegistryPath, "InstallDate", DateTime.Now.ToString("yyyyMMdd"))
-            My.Computer.Registry.SetValue(uinstallRegistryPath, "InstallLocation", destinationDirectory)
-        Catch ex As Exception
-            Throw
-        End Try
+        My.Computer.Registry.SetValue(uinstallRegistryPath, "DisplayName", "SolraDex " + name)
+        My.Computer.Registry.SetValue(uinstallRegistryPath, "DisplayIcon", destinationDirectory + "\Framework\exe\Startup.exe, -1")
+        ' For example, name "Gamma" and directory "C:\G" give "C:\G\Framework\exe\Gamma
+        ' Setup.exe -u C:\G".
+        My.Computer.Registry.SetValue(uinstallRegistryPath, "UninstallString", destinationDirectory + "\Framework\exe\" + name + " Setup.exe -u " + destinationDirectory)
+        My.Computer.Registry.SetValue(uinstallRegistryPath, "DisplayVersion", version)
+        ' The date is written as yyyyMMdd, the form the program list reads.
+        My.Computer.Registry.SetValue(uinstallRegistryPath, "InstallDate", DateTime.Now.ToString("yyyyMMdd"))
+        My.Computer.Registry.SetValue(uinstallRegistryPath, "InstallLocation", destinationDirectory)
     End Sub
 
     ''' <summary>
