@@ -61,9 +61,7 @@ Public Class AutoUpdater
                     responseData = System.Text.Encoding.ASCII.GetString(data, 0, bytesRead)
 
                     If responseData.Substring(0, 2) = "OK" Then
-                        Dim prcAutoUpdate As Process
-                        prcAutoUpdate = Process.Start("GammaUpdater.exe")
-                        prcAutoUpdate = Nothing
+                        Process.Start("GammaUpdater.exe")
                         Me.Close()
                         Exit Sub
                     Else

@@ -17,7 +17,7 @@ Public Class SettingsA
         Dim ipServer As String
         Dim portServer As String
         Dim assemblyUpdaterPath As String
-        Dim regAll As String
+        Dim regAll As Boolean
         Sub New(ip As String, port As String, rAll As Boolean)
             ipServer = ip
             portServer = port
@@ -66,8 +66,7 @@ Public Class SettingsA
         serverIp = txbIp.Text
         serverPort = txbPort.Text
         registerAll = chkForceRegister.Checked
-        e = New EventOfAdvancedSettingsArgs(serverIp, serverPort, registerAll)
-        RaiseEvent ev(DirectCast(e, EventOfAdvancedSettingsArgs))
+        RaiseEvent ev(New EventOfAdvancedSettingsArgs(serverIp, serverPort, registerAll))
         Me.Close()
     End Sub
 
@@ -82,7 +81,6 @@ Public Class SettingsA
     End Sub
 
     Private Sub SettingsA_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim appDir As String = System.AppDomain.CurrentDomain.BaseDirectory
         ' When the file is missing, the text boxes stay empty and the box unchecked.
         If System.IO.File.Exists(settingsFile) Then
             Try

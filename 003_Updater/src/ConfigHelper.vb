@@ -68,7 +68,7 @@ Public Class ConfigHelper
             Throw New Exception(msg)
         End If
 
-        Return IIf(lPosition = 0, False, True)
+        Return lPosition <> 0
     End Function
 
     ''' <summary>
@@ -92,11 +92,7 @@ Public Class ConfigHelper
             Throw New ArgumentNullException("value")
         End If
 
-        Try
-            IniWrite(file, section, key, Value, True)
-        Catch
-            Throw
-        End Try
+        IniWrite(file, section, key, Value, True)
     End Sub
 
     ''' <summary>
@@ -161,8 +157,7 @@ Public Class ConfigHelper
     ''' "Impossible to modify the config file."
     ''' </summary>
     Public Shared Sub WriteSetting(key As String, value As String, xdoc As XmlDocument, xdocPath As String)
-        Dim xmlDoc As System.Xml.XmlDocument = xdoc
-        Dim appSettings As XmlNode = xmlDoc.SelectSingleNode("//appSettings")
+        Dim appSettings As XmlNode = xdoc.SelectSingleNode("//appSettings")
         If (appSettings Is Nothing) Then
             Dim exp As InvalidOperationException = New InvalidOperationException("appSettings section not found in config file.")
             Throw New Exception(exp.Message, exp)
@@ -173,12 +168,12 @@ Public Class ConfigHelper
             If (Not element Is Nothing) Then
                 element.SetAttribute("value", value)
             Else
-                element = xmlDoc.CreateElement("add")
+                element = xdoc.CreateElement("add")
                 element.SetAttribute("key", key)
                 element.SetAttribute("value", value)
                 appSettings.AppendChild(element)
             End If
-            xmlDoc.Save(xdocPath)
+            xdoc.Save(xdocPath)
         Catch ex As Exception
             Throw New Exception("Impossible to modify the config file.", ex)
         End Try
@@ -224,8 +219,7 @@ Public Class ConfigHelper
     End Sub
 
     Public Shared Sub RemoveSetting(key As String, xdoc As XmlDocument, xdocPath As String)
-        Dim xmlDoc As XmlDocument = xdoc
-        Dim appSettings As XmlNode = xmlDoc.SelectSingleNode("//appSettings")
+        Dim appSettings As XmlNode = xdoc.SelectSingleNode("//appSettings")
 
         Try
             If appSettings Is Nothing Then
@@ -236,7 +230,7 @@ Public Class ConfigHelper
             ' missing appSettings section propagates as InvalidOperationException without being
             ' wrapped.
             appSettings.RemoveChild(appSettings.SelectSingleNode(String.Format("//add[@key='{0}']", key)))
-            xmlDoc.Save(xdocPath)
+            xdoc.Save(xdocPath)
         Catch ex As NullReferenceException
             Throw New Exception(String.Format("The key {0} does not exist.", key), ex)
         End Try
@@ -399,18 +393,14 @@ Public Class ConfigHelper
     ''' BadImageFormatException.
     ''' </summary>
     Public Shared Function ReadAssemblyVersion(name As String) As String
-        Dim version As String
-        version = AssemblyName.GetAssemblyName(name).Version.ToString()
-        Return version
+        Return AssemblyName.GetAssemblyName(name).Version.ToString()
     End Function
 
     ''' <summary>
     ''' Nothing is returned when the file has no version resource.
     ''' </summary>
     Public Shared Function ReadFileVersion(name As String) As String
-        Dim version As String
-        version = FileVersionInfo.GetVersionInfo(name).FileVersion
-        Return version
+        Return FileVersionInfo.GetVersionInfo(name).FileVersion
     End Function
 
     ''' <summary>

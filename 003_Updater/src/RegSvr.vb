@@ -166,7 +166,6 @@ Public Class RegSvr
         Dim returnCode As Integer
 
         Dim ExitCodeCreate As Boolean
-        Dim wm As MsgBoxResult
 
         Dim errorCode As Integer
         LibHandleUniCOWS = 0
@@ -175,16 +174,16 @@ Public Class RegSvr
         ' unicows.dll is loaded from the control's own folder before the control itself, so
         ' the control can bind to it. A zero handle here is tolerated.
         If System.IO.Path.GetFileName(ActiveXFileName).Trim.IndexOf("zHexUniControls42.ocx") > -1 Then
-            LibHandleUniCOWS = CInt(CType(LoadLibrary(System.IO.Path.GetDirectoryName(ActiveXFileName) & "\unicows.dll"), IntPtr))
+            LibHandleUniCOWS = CInt(LoadLibrary(System.IO.Path.GetDirectoryName(ActiveXFileName) & "\unicows.dll"))
         End If
 
         ' Unlike CallPointerMethod, a failed load returns quietly without an exception.
-        LibHandle = CInt(CType(LoadLibrary(ActiveXFileName), IntPtr))
+        LibHandle = CInt(LoadLibrary(ActiveXFileName))
         If LibHandle = 0 Then
             Exit Sub
         End If
 
-        ProcHandle = CInt(CType(GetProcAddress(LibHandle, ProcedureName), IntPtr))
+        ProcHandle = CInt(GetProcAddress(LibHandle, ProcedureName))
         ' Zero means the export was not found. Both libraries are freed and the method returns
         ' without an error.
         If ProcHandle = 0 Or ProcHandle = 1 Then

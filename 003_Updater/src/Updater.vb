@@ -14,8 +14,8 @@ Public Class Updater
     Private serverPath As String
     Private clientPath As String
 
-    Private crystalServPath
-    Private crystalCliPath
+    Private crystalServPath As String
+    Private crystalCliPath As String
     Private files As List(Of String)
     Private cryfiles As List(Of String)
     Private intr As Boolean = False
@@ -130,8 +130,6 @@ Public Class Updater
             ConfigHelper.writeLog("Creato file: " & clientPath & "FRAMEWORK\EXE\setupincorso", strlogfile)
             setupincorso.Close()
 
-            setupincorso = Nothing
-
             Update(dictionModule)
             'cancello file lock
             If IO.File.Exists(clientPath & "FRAMEWORK\EXE\setupincorso") Then
@@ -143,15 +141,14 @@ Public Class Updater
             StartServices()
 
             'se il parametro RegistrAll è presente nel file di configurazione quindi deve essere impostato  a 0 
-            Dim configFile1 As String = AppDomain.CurrentDomain.BaseDirectory() & "GammaUpdaterService.exe.config"
-            Dim xmlFile1 As System.Xml.XmlDocument = Nothing
+            Dim configDocument As System.Xml.XmlDocument = Nothing
 
             If registerAll Then
                 Try
-                    xmlFile1 = ConfigHelper.LoadConfigDocument(configFile1)
+                    configDocument = ConfigHelper.LoadConfigDocument(configFile)
                 Catch ex As Exception
                 End Try
-                ConfigHelper.WriteSetting("RegisterAll", "0", xmlFile1, configFile1)
+                ConfigHelper.WriteSetting("RegisterAll", "0", configDocument, configFile)
             End If
             If chkUp Is Nothing Then
                 chkUp = New CheckUpdate
@@ -277,9 +274,7 @@ Public Class Updater
     End Sub
 
     Private Function DoesServiceExist(ByVal serviceName As String) As Boolean
-        Dim val = ServiceProcess.ServiceController.GetServices().Any(Function(s) s.ServiceName.Equals(serviceName))
-
-        Return val
+        Return ServiceProcess.ServiceController.GetServices().Any(Function(s) s.ServiceName.Equals(serviceName))
     End Function
 
     Private Sub StartServices()
@@ -325,7 +320,7 @@ Public Class Updater
         Dim i As Integer = 1
         For Each cModule As Generic.KeyValuePair(Of String, String) In moduleList
             If Me.intr Then Exit Sub
-            RaiseEvent OnUpdate("1" & cModule.Key & ":" & CDbl((i * 100) / (moduleList.Count + 1)) & "")
+            RaiseEvent OnUpdate("1" & cModule.Key & ":" & (i * 100) / (moduleList.Count + 1))
             ConfigHelper.writeLog("MODULO: " & cModule.Value.ToUpper, strlogfile)
             'controllo se esiste la cartella modulo sul server
             If IO.Directory.Exists(server.FullName & cModule.Value) Then
@@ -340,7 +335,7 @@ Public Class Updater
                     If cModule.Key.ToUpper() <> "Risorse".ToUpper Then
                         For Each subFolder As System.IO.DirectoryInfo In subFolders
                             If subFolder.Name.ToUpper = "EXE" Or subFolder.Name.ToUpper = "RPT" Or subFolder.Name.ToUpper = "NET" Then
-                                RaiseEvent OnUpdate("8" & subFolder.Name & "#" & cModule.Key & ":" & 0 & "")
+                                RaiseEvent OnUpdate("8" & subFolder.Name & "#" & cModule.Key & ":" & 0)
                                 'controllo sottocartella modulo sul server, effettuo opportuni aggiornamenti date le sottocartelle
                                 Dim fm As New IO.DirectoryInfo(server.FullName & cModule.Value)
                                 Dim cm As New IO.DirectoryInfo(client.FullName & cModule.Value)
@@ -349,7 +344,7 @@ Public Class Updater
                         Next
                     Else 'cartella risorse
                         For Each SubFolderUtenti As System.IO.DirectoryInfo In subFolders
-                            RaiseEvent OnUpdate("8" & SubFolderUtenti.Name & "#" & cModule.Key & ":" & 0 & "")
+                            RaiseEvent OnUpdate("8" & SubFolderUtenti.Name & "#" & cModule.Key & ":" & 0)
                             If Not FileIO.FileSystem.DirectoryExists(client.FullName & cModule.Value & "\" & SubFolderUtenti.Name) Then
                                 IO.Directory.CreateDirectory(client.FullName & cModule.Value & "\" & SubFolderUtenti.Name)
                             End If
@@ -371,10 +366,10 @@ Public Class Updater
 
             Else 'modulo non presente sul server
                 ConfigHelper.writeErrorLog("Aggiornamento: cartella " & cModule.Value & " non presente sul server", "il modulo " & cModule.Value & " non esiste", strlogfile)
-                RaiseEvent OnUpdate("4" & cModule.Key & ":" & CDbl((i * 100) / (moduleList.Count + 1)) & "")
+                RaiseEvent OnUpdate("4" & cModule.Key & ":" & (i * 100) / (moduleList.Count + 1))
             End If
             i = i + 1
-            RaiseEvent OnUpdate("2" & cModule.Key & ":" & CDbl((i * 100) / (moduleList.Count + 1)) & "")
+            RaiseEvent OnUpdate("2" & cModule.Key & ":" & (i * 100) / (moduleList.Count + 1))
         Next
 
         Try
@@ -383,23 +378,21 @@ Public Class Updater
             If cryfiles IsNot Nothing AndAlso cryfiles.Count > 0 Then
                 ConfigHelper.writeListTxtFile(strlogfile, cryfiles)
             End If
-            RaiseEvent OnUpdate("1" & servercristal.Name & ":" & CDbl((i * 100) / (moduleList.Count + 1)) & "")
+            RaiseEvent OnUpdate("1" & servercristal.Name & ":" & (i * 100) / (moduleList.Count + 1))
         Catch ex As Exception
             ConfigHelper.writeErrorLog("Aggiornamento CRUFL, verificare se cristal report è installato correttamente", ex.Message, strlogfile)
-            RaiseEvent OnUpdate("4" & servercristal.Name & ":" & CDbl((i * 100) / (moduleList.Count + 1)) & "")
+            RaiseEvent OnUpdate("4" & servercristal.Name & ":" & (i * 100) / (moduleList.Count + 1))
         End Try
 
         Try
             CreateUserFolder(client.FullName)
         Catch ex As Exception
             ConfigHelper.writeErrorLog("Errore: creazione cartelle utente ", ex.Message, strlogfile)
-            RaiseEvent OnUpdate("4" & servercristal.Name & ":" & CDbl((i * 100) / (moduleList.Count + 1)) & "")
+            RaiseEvent OnUpdate("4" & servercristal.Name & ":" & (i * 100) / (moduleList.Count + 1))
         End Try
     End Sub
 
-    Private Sub DownloadDirectory(ByVal SubFolder As System.IO.DirectoryInfo, ByVal Sf As System.IO.DirectoryInfo, ByVal cf As System.IO.DirectoryInfo, ByVal IsRecursive As Boolean)
-        Dim servFolder As System.IO.DirectoryInfo = Sf
-        Dim ClientFolder As System.IO.DirectoryInfo = cf
+    Private Sub DownloadDirectory(ByVal SubFolder As System.IO.DirectoryInfo, ByVal servFolder As System.IO.DirectoryInfo, ByVal ClientFolder As System.IO.DirectoryInfo, ByVal IsRecursive As Boolean)
         If Not FileIO.FileSystem.DirectoryExists(ClientFolder.FullName & "\" & SubFolder.Name) Then
             IO.Directory.CreateDirectory(ClientFolder.FullName & "\" & SubFolder.Name)
         End If
@@ -470,7 +463,7 @@ Public Class Updater
                         Catch exx As Exception
                             Me.files.Add("Errore " & file.Name & " -" & If(exx.InnerException, exx).ToString())
                         End Try
-                        RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & CDbl((i * 100) / filecount) & "") ' e ' file copiati
+                        RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & (i * 100) / filecount) ' e ' file copiati
                     Else
                         If ClientFolder.GetFiles(file.Name)(0).LastWriteTimeUtc = file.LastWriteTimeUtc Then
                             'file identico 
@@ -513,7 +506,7 @@ Public Class Updater
                             'file diverso ma non DLL, copio
                             IO.File.SetAttributes(ClientFolder.FullName & "\" & file.Name, IO.FileAttributes.Normal)
                             file.CopyTo(ClientFolder.FullName & "\" & file.Name, True)
-                            Files.Add("Copiato " & file.Name)
+                            Me.files.Add("Copiato " & file.Name)
                         End If
                         Try
                             If registerAll Then
@@ -534,14 +527,14 @@ Public Class Updater
                         Catch ex As Exception
                             Me.files.Add("Errore " & file.Name & " -" & If(ex.InnerException, ex).ToString())
                         End Try
-                        RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & CDbl((i * 100) / filecount) & "") ' e ' file modificati
+                        RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & (i * 100) / filecount) ' e ' file modificati
                     End If
                     i = i + 1
                 End If
             Catch ex As Exception
                 i = i + 1
                 ConfigHelper.writeErrorLog("Aggiornamento: " & file.Name & " modulo " & ServerFolder.Name.ToUpper(), ex.Message, strlogfile)
-                RaiseEvent OnUpdate("3" & file.Name & ":" & CDbl((i * 100) / filecount) & "") 'errore
+                RaiseEvent OnUpdate("3" & file.Name & ":" & (i * 100) / filecount) 'errore
             End Try
         Next
         If isNet Then
@@ -571,7 +564,7 @@ Public Class Updater
             Try
                 If FileIO.FileSystem.DirectoryExists(ClientFolder.FullName) Then
                     If ff.Name.ToUpper.StartsWith("CRUFL") Then 'file da aggiornare prima che siano utilizzati
-                        RaiseEvent OnUpdate("8" & ClientFolder.FullName & "#" & "CRISTAL:" & 0 & "")
+                        RaiseEvent OnUpdate("8" & ClientFolder.FullName & "#" & "CRISTAL:" & 0)
                         If IO.File.Exists(ClientFolder.FullName & ff.Name) Then
                             IO.File.SetAttributes(ClientFolder.FullName & ff.Name, IO.FileAttributes.Normal)
                             If ClientFolder.GetFiles(ff.Name)(0).LastWriteTimeUtc <> ff.LastWriteTimeUtc Then
@@ -606,7 +599,7 @@ Public Class Updater
                             End Using
                             Me.files.Add("Registrato " & ff.Name)
                         End If
-                        RaiseEvent OnUpdate("0" & ff.FullName & ":" & CDbl((i * 100) / filecount) & "") ' e ' file copiati
+                        RaiseEvent OnUpdate("0" & ff.FullName & ":" & (i * 100) / filecount) ' e ' file copiati
                     End If
                     If ClientFolder.GetFiles(ff.Name).Length = 0 AndAlso ff.Extension.ToLower = ".bat" Then
                         ff.CopyTo(ClientFolder.FullName & "\" & ff.Name)
@@ -638,7 +631,6 @@ Public Class Updater
                 If FileIO.FileSystem.DirectoryExists(ClientFolder.FullName) Then
                     If file.Name.ToLower() <> "dxdbgrid.dll" Then
                         If file.Extension.ToLower() = ".dll" Or file.Extension.ToLower() = ".ocx" Then
-                            Dim oEx As Exception
                             If IO.File.Exists(ClientFolder.FullName & file.Name) Then
                                 IO.File.SetAttributes(ClientFolder.FullName & file.Name, IO.FileAttributes.Normal)
                                 If ClientFolder.GetFiles(file.Name)(0).LastWriteTimeUtc = file.LastWriteTimeUtc Then
@@ -665,7 +657,6 @@ Public Class Updater
                                         End Using
                                         Me.files.Add("Registrato " & file.Name & " in " & ClientFolder.FullName & file.Name)
                                     Catch ex As Exception
-                                        oEx = ex
                                         If file.Name.ToLower <> "unzdll.dll" And _
                                             file.Name.ToLower <> "zipdll.dll" And _
                                             file.Name.ToLower <> "zipit.dll" Then
@@ -686,7 +677,6 @@ Public Class Updater
                                     End Using
                                     Me.files.Add("Registrato " & file.Name & " in " & ClientFolder.FullName & file.Name)
                                 Catch ex As Exception
-                                    oEx = ex
                                     If file.Name.ToLower <> "unzdll.dll" And _
                                         file.Name.ToLower <> "zipdll.dll" And _
                                         file.Name.ToLower <> "zipit.dll" Then
@@ -694,9 +684,8 @@ Public Class Updater
                                     End If
                                 End Try
                             End If
-                            RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & CDbl((i * 100) / filecount) & "") ' e ' file copiati
+                            RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & (i * 100) / filecount) ' e ' file copiati
                         Else
-                            Dim oEx As Exception
                             If IO.File.Exists(ClientFolder.FullName & file.Name) Then
                                 If ClientFolder.GetFiles(file.Name)(0).LastWriteTimeUtc = file.LastWriteTimeUtc Then
 
@@ -706,7 +695,6 @@ Public Class Updater
                                         file.CopyTo(ClientFolder.FullName & file.Name, True) 'copia
                                         Me.files.Add("Copiato " & file.Name & " in " & ClientFolder.FullName & file.Name)
                                     Catch ex As Exception
-                                        oEx = ex
                                         ConfigHelper.writeLog("ATTENZIONE: Errore copia file " & file.Name, strlogfile)
                                     End Try
                                 End If
@@ -715,11 +703,10 @@ Public Class Updater
                                     file.CopyTo(ClientFolder.FullName & file.Name)
                                     Me.files.Add("Copiato " & file.Name & " in " & ClientFolder.FullName & file.Name)
                                 Catch ex As Exception
-                                    oEx = ex
                                     ConfigHelper.writeLog("ATTENZIONE: Errore copia file " & file.Name, strlogfile)
                                 End Try
                             End If
-                            RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & CDbl((i * 100) / filecount) & "") ' e ' file copiati
+                            RaiseEvent OnUpdate("0" & "..\" & file.Directory.Name & "\" & file.Name & ":" & (i * 100) / filecount) ' e ' file copiati
                         End If
                     End If
                 Else
@@ -821,10 +808,7 @@ Public Class Updater
         Try
             Dim asm As Reflection.Assembly = Reflection.Assembly.LoadFrom(pfile)
             Dim regsvr As System.Runtime.InteropServices.RegistrationServices = New System.Runtime.InteropServices.RegistrationServices
-            Dim ris As Boolean = regsvr.RegisterAssembly(asm, AssemblyRegistrationFlags.SetCodeBase)
-
-            asm = Nothing
-            regsvr = Nothing
+            regsvr.RegisterAssembly(asm, AssemblyRegistrationFlags.SetCodeBase)
             Return 1
         Catch ex As Exception
 
@@ -840,10 +824,7 @@ Public Class Updater
             newDomain = System.AppDomain.CreateDomain("Executor")
             Dim asm As Reflection.Assembly = newDomain.Load(Reflection.AssemblyName.GetAssemblyName(pfile))
             Dim regsvr As System.Runtime.InteropServices.RegistrationServices = New System.Runtime.InteropServices.RegistrationServices
-            Dim ris As Boolean = regsvr.UnregisterAssembly(asm)
-            asm = Nothing
-            regsvr = Nothing
-            Return ris
+            Return regsvr.UnregisterAssembly(asm)
         Catch ex As Exception
             Return False
         Finally
@@ -856,9 +837,8 @@ Public Class Updater
         If Not IO.File.Exists(IniFileName) Then Return ""
         On Error GoTo L0
         Dim strTemp As New StringBuilder(500)
-        Dim lngRV As Long
         Dim defaultValue As String = ""
-        lngRV = GetPrivateProfileString(SectionName, KeyName, defaultValue, strTemp, strTemp.Capacity, IniFileName)
+        GetPrivateProfileString(SectionName, KeyName, defaultValue, strTemp, strTemp.Capacity, IniFileName)
         ReadIniValue = Trim(strTemp.ToString)
         Exit Function
 L0:

@@ -325,8 +325,6 @@ Public Class GammaUpdaterService
 
                 Terminate()
             ElseIf result.Equals("B") Then
-                Dim myWriter As StreamWriter
-                myWriter = New StreamWriter(stream, Encoding.ASCII)
                 Try
                     RemoveIcon("Gamma  Enterprise.lnk")
                     UpdateService("Updater.dll")
