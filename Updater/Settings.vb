@@ -70,7 +70,6 @@ Friend Class BindingManager
     Private settingsClass As Object
     Private dictionaryClass As Dictionary(Of String, String)
     Private properties As PropertyInfo()
-    Private propertyInf As PropertyInfo
     Private boundSettings As ISettings
 
 
@@ -97,13 +96,11 @@ Friend Class BindingManager
     Private Sub InitDictionary()
         dictionaryClass = boundSettings.GetDictionary
         For Each p As PropertyInfo In properties
-
-            propertyInf = settingsClass.GetType.GetProperty(p.Name)
             ' The first pass adds the keys. Later passes only overwrite the values.
             If dictionaryClass.Count = 0 Then
-                dictionaryClass.Add(p.Name, CStr(propertyInf.GetValue(boundSettings, Nothing)))
+                dictionaryClass.Add(p.Name, CStr(p.GetValue(boundSettings, Nothing)))
             Else
-                dictionaryClass(p.Name) = CStr(propertyInf.GetValue(boundSettings, Nothing))
+                dictionaryClass(p.Name) = CStr(p.GetValue(boundSettings, Nothing))
             End If
         Next
 
@@ -111,13 +108,12 @@ Friend Class BindingManager
 
     Public Sub InitClass()
         For Each p As PropertyInfo In properties
-            propertyInf = settingsClass.GetType.GetProperty(p.Name)
             ' Only Boolean is converted. Every other property gets the raw string, so settings
             ' properties must be String or Boolean.
             If p.PropertyType.Name = "Boolean" Then
-                propertyInf.SetValue(boundSettings, CBool(boundSettings.GetDictionary()(p.Name)), Nothing)
+                p.SetValue(boundSettings, CBool(boundSettings.GetDictionary()(p.Name)), Nothing)
             Else
-                propertyInf.SetValue(boundSettings, boundSettings.GetDictionary()(p.Name), Nothing)
+                p.SetValue(boundSettings, boundSettings.GetDictionary()(p.Name), Nothing)
             End If
         Next
 
